@@ -10,7 +10,7 @@ Imports System.Text
 
 public class SalesDataProvider
 
-	Const m_connectionString As String = "DATABASE=northwind;SERVER=localhost;UID=sa;"
+	Private ReadOnly m_connectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("northwind").ConnectionString
 	'Year selected by the user
 	Private m_Year As Integer = 0
 
