@@ -103,8 +103,8 @@ public class SalesDataProvider
 		Dim i As Integer
 		Dim b As New SolidBrush(Color.Black)
 
-		' An empty table yields DBNull here, which Convert.ToSingle rejects.
-		Dim maxY As Single = Convert.ToSingle(dt.Compute("Max(" & salesColumnName & ")", ""))
+		' An empty table has no maximum and draws no bars.
+		Dim maxY As Single = Convert.ToSingle(If(dt.Rows.Count = 0, 0, dt.Compute("Max(" & salesColumnName & ")", "")))
 		
 
 		For i = 0 To dt.Rows.Count - 1

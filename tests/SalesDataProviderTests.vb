@@ -13,10 +13,13 @@ Public Class SalesDataProviderTests
 	End Sub
 
 	<Fact>
-	Public Sub YearWithoutOrdersGivesEmptyTableWithBothColumns()
+	Public Sub YearWithoutOrdersGivesEmptyTableWithBothColumnsAndAnEmptyChart()
 		Dim dt As DataTable = New SalesDataProvider().GetSalesReport(1990)
 		Assert.Equal(0, dt.Rows.Count)
 		Assert.Equal("Employee Sales", dt.Columns(0).ColumnName & " " & dt.Columns(1).ColumnName)
+		Dim doc As New XmlDocument()
+		doc.LoadXml(New SalesDataProvider().GetSalesReportBarChart(1990))
+		Assert.Equal("Sales report for 1990", doc.SelectSingleNode("comment()").Value)
 	End Sub
 
 	<Fact>
