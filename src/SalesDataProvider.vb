@@ -109,32 +109,31 @@ public class SalesDataProvider
 
 		For i = 0 To dt.Rows.Count - 1
 			' create rectangle to draw bar
-			Dim chartWidth As Object = bmp.Width
+			Dim chartWidth As Integer = bmp.Width
 			Dim chartHeight As Integer = bmp.Height - 60
 			Dim topMargin As Integer = 20
 			Dim labelOffset As Integer = 15
 			' Each bar gets an equal share of the width, capped at 100 pixels: 4 rows give 100, 10
 			' rows give 50.
-			Dim minX As Integer = CInt(Math.Min(chartWidth / dt.Rows.Count, 100))
+			Dim barWidth As Integer = CInt(Math.Min(chartWidth / dt.Rows.Count, 100))
 			' Bars scale against the largest sale: 5000 of a 10000 maximum on a 340 pixel chart
 			' gives a 170 pixel bar.
 			Dim percentValue As Single = Convert.ToSingle(dt.Rows(i)(salesColumnName)) / maxY * chartHeight
 			' Baseline at 360; the value label sits 15 pixels above the bar top, the name 15
 			' pixels below the baseline.
-			Dim minY As Integer = topMargin + chartHeight
-			Dim height As Object = CInt(percentValue)
-			Dim x As Object = (minY - height)
-			Dim y As Object = ((minY - height) - labelOffset)
-			Dim left As Object = (i * minX)
+			Dim baseline As Integer = topMargin + chartHeight
+			Dim height As Integer = CInt(percentValue)
+			Dim barTop As Integer = baseline - height
+			Dim y As Integer = barTop - labelOffset
+			Dim left As Integer = i * barWidth
 
 
 			g.DrawString(dt.Rows(i)(salesColumnName).ToString(), f, b, left, y)
-			Dim rectForBar As New Rectangle(CInt(left), CInt(x), (minX - 10), CInt(height))
-			Dim bar As Rectangle = rectForBar
+			Dim bar As New Rectangle(left, barTop, barWidth - 10, height)
 			Dim lGradientBrush As New LinearGradientBrush(bar, Color.Blue, Color.Yellow, LinearGradientMode.BackwardDiagonal)
 			g.FillRectangle(lGradientBrush, bar)
 			lGradientBrush.Dispose()
-			g.DrawString(dt.Rows(i)(employeeColumnName).ToString(), f, b, CSng(left), (minY + labelOffset))
+			g.DrawString(dt.Rows(i)(employeeColumnName).ToString(), f, b, left, baseline + labelOffset)
 		Next i
 
 		' Encode before the bitmap is disposed below.
